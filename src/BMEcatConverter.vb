@@ -619,7 +619,7 @@ Public Class BMEcatConverter
                 Products = Nothing
                 CurrentNodeValue = ""
 
-                If SkippedRecords = MaxRecords Then
+                If SkippedRecords + 1 >= MaxRecords Then
                     Exit For
                 End If
             End If

@@ -11,7 +11,7 @@ Public Class XMLValidator
 
     Public Sub ValidateXDocument(xmlFilePath As String, xsdFilePath As String)
 
-        Dim xDocument = XDocument.Load(xmlFilePath)
+        Dim xDocument = System.Xml.Linq.XDocument.Load(xmlFilePath)
         Dim xmlSchemaSet = New XmlSchemaSet()
         xmlSchemaSet.Add(Nothing, xsdFilePath)
 
