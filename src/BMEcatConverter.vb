@@ -78,6 +78,7 @@ Public Class BMEcatConverter
                         DateTimeNodeChild = Doc.CreateElement(element)
                         DateTimeNodeChild.InnerText = Trim(KeyCollection.Item(Key))
                         DateTimeNode.AppendChild(DateTimeNodeChild)
+                        CatalogNode.AppendChild(DateTimeNode)
                     ElseIf element = "TIME" Then
                         DateTimeNodeChild = Doc.CreateElement(element)
                         DateTimeNodeChild.InnerText = Trim(KeyCollection.Item(Key))
@@ -219,7 +220,7 @@ Public Class BMEcatConverter
         Meta = GetXMLMetaData(InFile, MetaDataTable)
 
         Dim TmpTime As DateTime
-        Dim seconds As Long
+        Dim seconds As Double
         Dim LogText As String
         Dim SkippedRecords As Double
 
@@ -657,7 +658,7 @@ Public Class BMEcatConverter
     ''' <param name="returnvalue">Value returned if input = 0</param>
     ''' <returns>The input value or the given return value</returns>
     Public Function CheckZeroValue(ByVal Value As String, ByVal returnvalue As String) As String
-        If CDbl(Value) <> 0.0 Then
+        If Not IsNumeric(Value) OrElse CDbl(Value) <> 0.0 Then
             returnvalue = Value
         End If
         CheckZeroValue = returnvalue

@@ -34,6 +34,7 @@ Public Class ConverterTests
         Assert.Equal({"1:10.00:net_list", "10:9.00:net_list", "1:12.50:Null"}, Prices.Select(Function(p) p.Element(Ns + "LOWER_BOUND").Value & ":" & p.Element(Ns + "PRICE_AMOUNT").Value & ":" & p.@price_type))
         Assert.Equal("a100.jpg", First.Element(Ns + "MIME_INFO").Element(Ns + "MIME").Element(Ns + "MIME_SOURCE").Value)
         Assert.Equal({"A-300", "A-400"}, First.Elements(Ns + "PRODUCT_REFERENCE").Select(Function(r) r.Element(Ns + "PROD_ID_TO").Value))
+        Assert.Equal({"1", "x"}, Products(2).Descendants(Ns + "LOWER_BOUND").Select(Function(b) b.Value))
 
         Assert.Contains(Messages, Function(m) m.StartsWith("Writing 3 items in "))
         Assert.Equal("conversion_done", Messages.Last())
