@@ -130,8 +130,8 @@ Public Class BMEcatConverter
     ''' <returns>Key-Value-Dictionary</returns>
     Public Function GetMetaData(InFile As String, TableName As String) As Dictionary(Of String, String)
 
-        Dim x As DataTable
-        x = GetRecordSet(InFile, TableName)
+        Dim Sheet As DataTable
+        Sheet = GetRecordSet(InFile, TableName)
         Dim Meta As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
 
@@ -139,15 +139,15 @@ Public Class BMEcatConverter
         Dim rows As Long
         Dim i As Int32
 
-        columns = x.Columns.Count
-        rows = x.Rows.Count
+        columns = Sheet.Columns.Count
+        rows = Sheet.Rows.Count
         WriteLog("Reading Metadata...")
         WriteLog("Records: " & rows)
         WriteLog("Columns: " & columns)
 
         For i = 1 To rows - 1
 
-            Meta.Add(CheckValue(x.Rows(i).Item(0).ToString, "Null"), CheckValue(x.Rows(i).Item(1).ToString, "Null"))
+            Meta.Add(CheckValue(Sheet.Rows(i).Item(0).ToString, "Null"), CheckValue(Sheet.Rows(i).Item(1).ToString, "Null"))
 
         Next i
 
@@ -167,17 +167,17 @@ Public Class BMEcatConverter
 
         On Error Resume Next
         Dim FieldDictionary As Dictionary(Of String, String) = New Dictionary(Of String, String)
-        Dim x As Array
+        Dim Pairs As Array
 
-        x = Microsoft.VisualBasic.Split(InsertedString, OuterSeparator)
+        Pairs = Microsoft.VisualBasic.Split(InsertedString, OuterSeparator)
         Dim ubound, i, lbound As Integer
         Dim tempArray As Array
 
-        lbound = Microsoft.VisualBasic.LBound(x)
-        ubound = Microsoft.VisualBasic.UBound(x)
+        lbound = Microsoft.VisualBasic.LBound(Pairs)
+        ubound = Microsoft.VisualBasic.UBound(Pairs)
 
         For i = lbound To ubound
-            tempArray = Split(x(i), InnerSeperator)
+            tempArray = Split(Pairs(i), InnerSeperator)
             If Microsoft.VisualBasic.UBound(tempArray) > 0 Then
                 FieldDictionary.Add(tempArray(0), tempArray(1))
             Else
@@ -209,7 +209,7 @@ Public Class BMEcatConverter
         Dim IsEmptyRecord As Boolean
 
         Dim SupplierKeys As String() = {"SUPPLIER_PID", "DESCRIPTION_SHORT", "SPECIAL_TREATMENT_CLASS", "PRICE_1_PRICE_AMOUNT"}
-        Dim CurrentMetaData As Dictionary(Of String, String)
+        Dim BadFields As Dictionary(Of String, String)
         Dim Errors As String = ""
         Dim CurrentKey As String
 
@@ -222,7 +222,7 @@ Public Class BMEcatConverter
         Dim TmpTime As DateTime
         Dim seconds As Double
         Dim LogText As String
-        Dim SkippedRecords As Double
+        Dim ProcessedRecords As Double
 
         'Product Hauptknoten
         Dim currentAttr As XmlAttribute
@@ -245,22 +245,22 @@ Public Class BMEcatConverter
         '------------------OUTPUT-SECTION------------------------------
         '--------------------------------------------------------------
 
-        Dim x As DataTable
+        Dim Sheet As DataTable
         Dim columns As Integer
         Dim rows As Long
         Dim z As Integer = 0
         Dim writer As StreamWriter
 
         WriteLog("Reading Productdata...")
-        x = GetRecordSet(InFile, TableName)
-        columns = x.Columns.Count
-        rows = x.Rows.Count
+        Sheet = GetRecordSet(InFile, TableName)
+        columns = Sheet.Columns.Count
+        rows = Sheet.Rows.Count
 
         'testen, ob essentiellen daten vorhanden sind, um Prozess ggf abzubrechen
         WriteLog("Columns: " & columns.ToString)
         WriteLog("Records: " & rows.ToString)
 
-        For Each column In x.Columns
+        For Each column In Sheet.Columns
             For Each CurrentKey In SupplierKeys
                 If column.ColumnName = CurrentKey Then
                     z = z + 1
@@ -277,16 +277,16 @@ Public Class BMEcatConverter
 
 
         For i = 0 To rows - 1
-            CurrentMetaData = New Dictionary(Of String, String)
-            For Each column In x.Columns
+            BadFields = New Dictionary(Of String, String)
+            For Each column In Sheet.Columns
 
                 For Each CurrentKey In SupplierKeys
 
                     If CurrentKey = column.ColumnName Then
 
-                        If CheckValue(x.Rows(i).Item(CurrentKey).ToString, "Null") = "Null" Then
+                        If CheckValue(Sheet.Rows(i).Item(CurrentKey).ToString, "Null") = "Null" Then
                             IsEmptyRecord = True
-                            CurrentMetaData.Add(column.ColumnName, CheckValue(x.Rows(i).Item(CurrentKey).ToString, "NULL"))
+                            BadFields.Add(column.ColumnName, CheckValue(Sheet.Rows(i).Item(CurrentKey).ToString, "NULL"))
                         End If
                     End If
 
@@ -296,10 +296,10 @@ Public Class BMEcatConverter
             'SupplierKeys
 
             If IsEmptyRecord = True Then 'Checken, ob kein Key-Value in einem der Lieferantenschlüssel leer ist
-                For Each Key In CurrentMetaData.Keys
-                    Errors = Errors & "Record " & SkippedRecords & " skipped.  Field: " & Key & ". Bad value: " & CurrentMetaData.Item(Key) & vbNewLine
+                For Each Key In BadFields.Keys
+                    Errors = Errors & "Record " & ProcessedRecords & " skipped.  Field: " & Key & ". Bad value: " & BadFields.Item(Key) & vbNewLine
                 Next
-                CurrentMetaData = Nothing
+                BadFields = Nothing
                 IsEmptyRecord = False
             Else
 
@@ -310,7 +310,7 @@ Public Class BMEcatConverter
                 'Lieferantenknoten
                 CurrentNodeValue = "SUPPLIER_PID"
                 NodeArray(0) = Products.CreateElement(CurrentNodeValue)
-                NodeArray(0).InnerText = If(x.Columns.Contains(CurrentNodeValue), CheckValue(x.Rows(i).Item(CurrentNodeValue).ToString, "Null"), "Null")
+                NodeArray(0).InnerText = If(Sheet.Columns.Contains(CurrentNodeValue), CheckValue(Sheet.Rows(i).Item(CurrentNodeValue).ToString, "Null"), "Null")
                 product.AppendChild(NodeArray(0))
 
                 'Product_Details
@@ -326,12 +326,12 @@ Public Class BMEcatConverter
                 For Each Key In ProductDetailsKeys
 
                     'Wert aus Datenblatt zuweisen
-                    CurrentNodeValue = If(x.Columns.Contains(Key), CheckValue(x.Rows(i).Item(Key).ToString, "Null"), "Null")
+                    CurrentNodeValue = If(Sheet.Columns.Contains(Key), CheckValue(Sheet.Rows(i).Item(Key).ToString, "Null"), "Null")
 
                     'finde Keys, zu denen ein Value existiert
                     If CurrentNodeValue <> "Null" Then
                         If Key = "SPECIAL_TREATMENT_CLASS" Then
-                            CurrentNodeValue = CheckValue(x.Rows(i).Item(Key).ToString, "Null")
+                            CurrentNodeValue = CheckValue(Sheet.Rows(i).Item(Key).ToString, "Null")
                             CurrentKeyCollection = GetComplexFieldData(CurrentNodeValue, "|", "=")
                             For Each CurrentKey In CurrentKeyCollection.Keys
                                 SpecialTreatment = Products.CreateElement(Key)
@@ -342,7 +342,7 @@ Public Class BMEcatConverter
                                 ProductDetails.AppendChild(SpecialTreatment)
                             Next
                         ElseIf Key = "KEYWORDS" Then
-                            CurrentNodeValue = CheckValue(x.Rows(i).Item(Key).ToString, "Null")
+                            CurrentNodeValue = CheckValue(Sheet.Rows(i).Item(Key).ToString, "Null")
                             CurrentKeyCollection = GetComplexFieldData(CurrentNodeValue, "|", "")
                             For Each CurrentKey In CurrentKeyCollection.Keys
                                 Keywords = Products.CreateElement("KEYWORD")
@@ -386,7 +386,7 @@ Public Class BMEcatConverter
                 For Each Key In OrderUnitKeys
 
                     'Wert aus Datenblatt zuweisen
-                    CurrentNodeValue = If(x.Columns.Contains(Key), CheckValue(x.Rows(i).Item(Key).ToString, "Null"), "Null")
+                    CurrentNodeValue = If(Sheet.Columns.Contains(Key), CheckValue(Sheet.Rows(i).Item(Key).ToString, "Null"), "Null")
                     If CurrentNodeValue <> "Null" Then
                         MimeInfo = Products.CreateElement(Key)
                         MimeInfo.InnerText = CurrentNodeValue
@@ -397,7 +397,7 @@ Public Class BMEcatConverter
                 For KeyPos = 1 To 2
 
                     currentNodeKey = "PRICE_" & KeyPos & "_PRICE_AMOUNT"
-                    CurrentNodeValue = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                    CurrentNodeValue = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
 
                     If CurrentNodeValue <> "Null" Then
                         CurrentKeyCollection = GetComplexFieldData(CurrentNodeValue, " ", ":")
@@ -407,12 +407,12 @@ Public Class BMEcatConverter
                             'Valid Start Date Subnode
                             NodeArray(0) = Products.CreateElement("VALID_START_DATE")
                             currentNodeKey = "PRICE_" & KeyPos & "_VALID_START_DATE"
-                            NodeArray(0).InnerText = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                            NodeArray(0).InnerText = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
                             BuyerPrices.AppendChild(NodeArray(0))
                             'Valid End Date Subnode
                             NodeArray(0) = Products.CreateElement("VALID_END_DATE")
                             currentNodeKey = "PRICE_" & KeyPos & "_VALID_END_DATE"
-                            NodeArray(0).InnerText = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                            NodeArray(0).InnerText = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
                             BuyerPrices.AppendChild(NodeArray(0))
                             'Product Price
                             ProductPrice = Products.CreateElement("PRODUCT_PRICE")
@@ -420,7 +420,7 @@ Public Class BMEcatConverter
                             'price_type attr
                             currentAttr = Products.CreateAttribute("price_type")
                             currentNodeKey = "PRICE_" & KeyPos & "_price_type"
-                            currentAttr.InnerText = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                            currentAttr.InnerText = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
                             ProductPrice.SetAttributeNode(currentAttr)
                             For Each CurrentNodeValue In PriceKeys
 
@@ -439,7 +439,7 @@ Public Class BMEcatConverter
                                     NodeArray(0) = Products.CreateElement(CurrentNodeValue)
                                     currentNodeKey = "PRICE_" & KeyPos & "_" & CurrentNodeValue
                                     'Wert aus Datenblatt zuweisen
-                                    NodeArray(0).InnerText = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                                    NodeArray(0).InnerText = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
                                     'Unterknoten an Price-Node anhängen
 
                                     ProductPrice.AppendChild(NodeArray(0))
@@ -460,31 +460,31 @@ Public Class BMEcatConverter
 
                 'Feature Group 1
                 NodeName = "REFERENCE_FEATURE_SYSTEM_NAME"
-                CurrentNodeValue = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                CurrentNodeValue = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                 If CurrentNodeValue <> "Null" Then
 
                     NodeArray(0) = Products.CreateElement(NodeName)
-                    NodeArray(0).InnerText = CheckValue(x.Rows(i).Item(NodeName).ToString, "Null")
+                    NodeArray(0).InnerText = CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null")
                     ProductFeatures.AppendChild(NodeArray(0))
 
                 End If
 
                 NodeName = "REFERENCE_FEATURE_GROUP_NAME"
-                CurrentNodeValue = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                CurrentNodeValue = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                 If CurrentNodeValue <> "Null" Then
 
                     NodeArray(0) = Products.CreateElement(NodeName)
-                    NodeArray(0).InnerText = CheckValue(x.Rows(i).Item(NodeName).ToString, "Null")
+                    NodeArray(0).InnerText = CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null")
                     ProductFeatures.AppendChild(NodeArray(0))
 
                 End If
 
                 NodeName = "REFERENCE_FEATURE_GROUP_ID2"
-                CurrentNodeValue = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                CurrentNodeValue = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                 If CurrentNodeValue <> "Null" Then
 
                     NodeArray(0) = Products.CreateElement(NodeName)
-                    NodeArray(0).InnerText = CheckValue(x.Rows(i).Item(NodeName).ToString, "Null")
+                    NodeArray(0).InnerText = CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null")
                     ProductFeatures.AppendChild(NodeArray(0))
 
                 End If
@@ -492,7 +492,7 @@ Public Class BMEcatConverter
                 For z = 0 To 9
 
                     currentNodeKey = "FEATURE_" & z & "_VALUE"
-                    CurrentNodeValue = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                    CurrentNodeValue = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
                     If CurrentNodeValue <> "Null" Then
 
                         CurrentKeyCollection = GetComplexFieldData(CurrentNodeValue, "|", ":")
@@ -502,7 +502,7 @@ Public Class BMEcatConverter
 
                         NodeArray(0) = Products.CreateElement("FNAME")
 
-                        NodeArray(0).InnerText = If(x.Columns.Contains("FEATURE_" & z & "_NAME"), CheckValue(x.Rows(i).Item("FEATURE_" & z & "_NAME").ToString, "Null"), "Null")
+                        NodeArray(0).InnerText = If(Sheet.Columns.Contains("FEATURE_" & z & "_NAME"), CheckValue(Sheet.Rows(i).Item("FEATURE_" & z & "_NAME").ToString, "Null"), "Null")
                         FeatureNode.AppendChild(NodeArray(0))
 
                         If InStr(CurrentNodeValue, ":") > 0 Then
@@ -532,7 +532,7 @@ Public Class BMEcatConverter
                             Next
                         End If
 
-                        currentNodeKey = If(x.Columns.Contains("FEATURE_" & z & "_UNIT"), CheckValue(x.Rows(i).Item("FEATURE_" & z & "_UNIT").ToString, "Null"), "Null")
+                        currentNodeKey = If(Sheet.Columns.Contains("FEATURE_" & z & "_UNIT"), CheckValue(Sheet.Rows(i).Item("FEATURE_" & z & "_UNIT").ToString, "Null"), "Null")
 
                         If currentNodeKey <> "Null" Then
                             NodeArray(0) = Products.CreateElement("FUNIT")
@@ -547,7 +547,7 @@ Public Class BMEcatConverter
                 'MIME
 
                 NodeName = "MIME_0_SOURCE"
-                CurrentNodeValue = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                CurrentNodeValue = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                 If CurrentNodeValue <> "Null" Then
 
                     MimeInfo = Products.CreateElement("MIME_INFO")
@@ -556,29 +556,29 @@ Public Class BMEcatConverter
                     For z = 0 To 4
                         NodeName = "MIME_" & z & "_SOURCE"
 
-                        CurrentNodeValue = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                        CurrentNodeValue = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                         If CurrentNodeValue <> "Null" Then
                             Mime = Products.CreateElement("MIME")
                             MimeInfo.AppendChild(Mime)
                             NodeArray(0) = Products.CreateElement("MIME_TYPE")
                             NodeName = "MIME_" & z & "_TYPE"
-                            NodeArray(0).InnerText = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                            NodeArray(0).InnerText = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                             Mime.AppendChild(NodeArray(0))
                             NodeArray(0) = Products.CreateElement("MIME_SOURCE")
                             NodeName = "MIME_" & z & "_SOURCE"
-                            NodeArray(0).InnerText = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                            NodeArray(0).InnerText = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                             Mime.AppendChild(NodeArray(0))
                             NodeArray(0) = Products.CreateElement("MIME_DESCR")
                             NodeName = "MIME_" & z & "_DESCR"
-                            NodeArray(0).InnerText = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                            NodeArray(0).InnerText = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                             Mime.AppendChild(NodeArray(0))
                             NodeArray(0) = Products.CreateElement("MIME_ALT")
                             NodeName = "MIME_" & z & "_ALT"
-                            NodeArray(0).InnerText = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                            NodeArray(0).InnerText = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                             Mime.AppendChild(NodeArray(0))
                             NodeArray(0) = Products.CreateElement("MIME_PURPOSE")
                             NodeName = "MIME_" & z & "_PURPOSE"
-                            NodeArray(0).InnerText = If(x.Columns.Contains(NodeName), CheckValue(x.Rows(i).Item(NodeName).ToString, "Null"), "Null")
+                            NodeArray(0).InnerText = If(Sheet.Columns.Contains(NodeName), CheckValue(Sheet.Rows(i).Item(NodeName).ToString, "Null"), "Null")
                             Mime.AppendChild(NodeArray(0))
 
                         End If
@@ -589,7 +589,7 @@ Public Class BMEcatConverter
                 For z = 1 To 3
 
                     currentNodeKey = "PRODUCT_REFERENCE_" & z.ToString
-                    CurrentNodeValue = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                    CurrentNodeValue = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
 
                     If CurrentNodeValue <> "Null" Then
 
@@ -600,7 +600,7 @@ Public Class BMEcatConverter
 
                             currentAttr = Products.CreateAttribute("type")
                             currentNodeKey = "PRODUCT_REFERENCE_" & z.ToString & "_type"
-                            currentAttr.InnerText = If(x.Columns.Contains(currentNodeKey), CheckValue(x.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
+                            currentAttr.InnerText = If(Sheet.Columns.Contains(currentNodeKey), CheckValue(Sheet.Rows(i).Item(currentNodeKey).ToString, "Null"), "Null")
                             NodeArray(0).SetAttributeNode(currentAttr)
 
                             NodeArray(1) = Products.CreateElement("PROD_ID_TO")
@@ -620,16 +620,16 @@ Public Class BMEcatConverter
                 Products = Nothing
                 CurrentNodeValue = ""
 
-                If SkippedRecords + 1 >= MaxRecords Then
+                If ProcessedRecords + 1 >= MaxRecords Then
                     Exit For
                 End If
             End If
-            SkippedRecords = SkippedRecords + 1
+            ProcessedRecords = ProcessedRecords + 1
 
-            If SkippedRecords Mod Modulo = 0 Then
+            If ProcessedRecords Mod Modulo = 0 Then
                 TmpTime = Now()
                 seconds = DateDiff("s", BeginTime, TmpTime)
-                LogText = "Writing " & SkippedRecords & " items in " & seconds & " seconds."
+                LogText = "Writing " & ProcessedRecords & " items in " & seconds & " seconds."
                 WriteLog(LogText)
             End If
 
