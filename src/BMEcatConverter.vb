@@ -267,7 +267,7 @@ Public Class BMEcatConverter
                 End If
             Next
         Next
-        If z < 4 Then
+        If z < SupplierKeys.Length Then
             WriteLog("Input file does not meet minimal requirements. Exiting.")
             Exit Sub
         End If
